@@ -1296,7 +1296,7 @@ Partial Class NS_MedicationSheet
             sb.Append("<td>Patient ID</td>")
 
             If Request("ipno") Is Nothing Then
-                ipno = objVisitBLL.GetPatientAdmissonsList(Request("ipno"))
+                ipno = objVisitBLL.GetPatientAdmissonsList(Request("Pt_No"))
                 If ipno.Rows.Count > 0 Then
                     dt = objVisitBLL.GetInPatientInfo(ipno.Rows(0)("IP_NO").ToString)
                     sb.Append("<td><strong>" & HttpUtility.HtmlEncode(Request("Pt_No").ToString) & "</strong></td>")
