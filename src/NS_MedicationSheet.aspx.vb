@@ -1419,7 +1419,7 @@ Partial Class NS_MedicationSheet
         If addScriptTag = True Then
             Script = "$(document).ready(function() {   " & Script & "});"
         End If
-        ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), DateTime.Now.ToString("yyyyMMddHHmmss") + CStr(Rnd(1500)), Script, True)
+        ClientScript.RegisterClientScriptBlock(Me.GetType(), DateTime.Now.ToString("yyyyMMddHHmmss") + CStr(Rnd(1500)), Script, True)
     End Sub
 
 End Class
