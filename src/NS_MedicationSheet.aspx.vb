@@ -604,7 +604,7 @@ Partial Class NS_MedicationSheet
                         Dim dtimg As DateTime
                         For logIndex = 0 To Dates.Length - 1 Step 1
                             gen.ConvertToDate(Dates(logIndex), dtimg, "dd/MM/yyyy")
-                            sb.AppendLine("<td class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
+                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
 
                         Next
                         sb.AppendLine("</tr>")
@@ -654,6 +654,7 @@ Partial Class NS_MedicationSheet
                                     End If
                                 End If
                                 sb.AppendLine("</td>")
+                                sb.AppendLine("<td style='color: red;' class='TableData'>")
                                 If Not IsNothing(drImage) Then
                                     If Not IsDBNull(drImage("PTD_DOUBLEVERIFIEDTIME")) Then
                                         sb.AppendLine(drImage("PTC_DOUBLEVERIFIEDUSER").ToString + " (")
@@ -1112,7 +1113,7 @@ Partial Class NS_MedicationSheet
                         Dim dtimg As DateTime
                         For logIndex = 0 To Dates.Length - 1 Step 1
                             gen.ConvertToDate(Dates(logIndex), dtimg, "dd/MM/yyyy")
-                            sb.AppendLine("<td class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
+                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
 
                         Next
                         sb.AppendLine("</tr>")
