@@ -1,7 +1,3 @@
-Imports System.Configuration
-Imports System.Globalization
-Imports System.IO
-
 Namespace Cylaza.Mediware.CAS.Core
 
     ''' <summary>Date helpers and the application's log file.</summary>
