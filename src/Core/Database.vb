@@ -34,7 +34,7 @@ Namespace Cylaza.Mediware.CAS.Core
 
         Private Sub AddParameters(ByVal cmd As NpgsqlCommand, ByVal parameters As Object())
             For i As Integer = 0 To parameters.Length - 1 Step 2
-                ' A missing query value is matched as an empty string, so it finds no row.
+                ' A missing query value (Nothing) is sent as an empty string.
                 cmd.Parameters.AddWithValue(CStr(parameters(i)), If(parameters(i + 1), CObj("")))
             Next
         End Sub
