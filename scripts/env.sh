@@ -7,4 +7,4 @@ PGDATA=$ROOT/.pgdata
 if [ "$(id -u)" = 0 ] && ! runuser -u postgres -- test -x "$ROOT"; then
   PGDATA=/var/lib/postgresql/medication-sheet
 fi
-pg() { if [ "$(id -u)" = 0 ]; then runuser -u postgres -- "$@"; else "$@"; fi; }
+pg() { if [ "$(id -u)" = 0 ]; then (cd / && runuser -u postgres -- "$@"); else "$@"; fi; }
