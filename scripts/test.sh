@@ -1,8 +1,8 @@
 #!/usr/bin/env bash
-# Builds the site and the tests, then runs the tests against the running site (scripts/start.sh).
+# Builds and starts the site (scripts/start.sh) and builds the tests, then runs them against it.
 set -euo pipefail
 source "$(dirname "$0")/env.sh"
-bash "$ROOT/scripts/build.sh"
+bash "$ROOT/scripts/start.sh"
 dotnet build "$ROOT/tests/Tests.vbproj" -nologo -v quiet -clp:ErrorsOnly
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 set +e
