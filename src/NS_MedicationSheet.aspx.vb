@@ -1174,6 +1174,7 @@ Partial Class NS_MedicationSheet
                 sb.AppendLine("<div class='Clear'> </div>")
             End If
 
+            Itcode = ""
             If dt.Select("PDC_SOS='N' AND PTC_ONCEONLY='N'").Count > 0 Then
                 dtSchedule = dt.Select("PDC_SOS='N' AND PTC_ONCEONLY='N'").CopyToDataTable()
 

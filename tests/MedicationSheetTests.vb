@@ -149,6 +149,8 @@ Public Class MedicationSheetTests
         Dose("T5-IP", "T5-O", #1/10/2026 2:00:00 PM#, "ptd_giventime", #1/10/2026 2:05:00 PM#, "givuser", "Nurse Ivy")
         Prescribe("T5-IP", "T5-R", "NTREGDRUG", "R", "pdc_scheduletype", "N")
         Dose("T5-IP", "T5-R", #1/10/2026 8:00:00 PM#, "ptd_giventime", #1/10/2026 8:10:00 PM#, "givuser", "Nurse Jo")
+        Prescribe("T5-IP", "T5-R", "NTREGDRUG", "S", "pdc_scheduletype", "N", "pdc_slno", "2")
+        Dose("T5-IP", "T5-R", #1/10/2026 10:00:00 AM#, "pdc_slno", "2", "ptd_giventime", #1/10/2026 10:05:00 AM#, "givuser", "Nurse Max")
         Prescribe("T5-IP", "T5-D", "NTOTHERDOC", "R", "pdc_scheduletype", "N", "do_code", "DR2")
         Dose("T5-IP", "T5-D", #1/10/2026 8:00:00 PM#, "do_code", "DR2")
         Prescribe("T5-IP", "T5-T", "NTTIMEDDRUG", "R")
@@ -156,7 +158,8 @@ Public Class MedicationSheetTests
 
         Dim html As String = Page("IpNo=T5-IP&Pt_No=T5-PT&ScheduleType=N&Docode=DR1")
         Assert.Contains("<td class='TableData'>02:00 PM</td>", html)
-        Assert.Contains("Nurse Jo (" & vbLf & "08:10 PM)", Block(html, "NTREGDRUG"))
+        Assert.Contains("Nurse Max (" & vbLf & "10:05 AM)", Block(html, "NTREGDRUG"))
+        Assert.Contains("Nurse Jo (" & vbLf & "08:10 PM)", Block(html.Substring(html.IndexOf("REGULAR PRESCRIPTION")), "NTREGDRUG"))
         Assert.DoesNotContain("NTOTHERDOC", html)
         Assert.DoesNotContain("NTTIMEDDRUG", html)
         Assert.Contains("NTOTHERDOC", Page("IpNo=T5-IP&Pt_No=T5-PT&ScheduleType=N"))
