@@ -209,7 +209,7 @@ Partial Class NS_MedicationSheet
                                             If drImage("ISTESTDOSE") = "Y" Then
                                                 sb.AppendLine("(TestDose")
                                                 If Not IsDBNull(drImage("PTC_TESTDOSEREMARK")) Then
-                                                    sb.AppendLine("-" & drImage("PTC_TESTDOSEREMARK") & ")")
+                                                    sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("PTC_TESTDOSEREMARK").ToString) & ")")
                                                 Else
                                                     sb.AppendLine(")")
                                                 End If
@@ -393,7 +393,7 @@ Partial Class NS_MedicationSheet
                     If Not IsDBNull(drpdf("ISTESTDOSE")) AndAlso drpdf("ISTESTDOSE") = "Y" Then
                         sbtestDose = "(TestDose"
                         If Not IsDBNull(drpdf("PTC_TESTDOSEREMARK")) Then
-                            sbtestDose = sbtestDose & " -" & drpdf("PTC_TESTDOSEREMARK") & ")"
+                            sbtestDose = sbtestDose & " -" & HttpUtility.HtmlEncode(drpdf("PTC_TESTDOSEREMARK").ToString) & ")"
                         Else
                             sbtestDose = sbtestDose & ")"
                         End If
@@ -408,7 +408,7 @@ Partial Class NS_MedicationSheet
                     ElseIf Not IsDBNull(drpdf("RejectTime")) Or Not IsDBNull(drpdf("RejectUser")) Then
                         sb.AppendLine("<td class='TableData'>" & "<img src='../Img/delete.png' style='width: 12px; height: 12px;' title='Refused'/>" & drpdf("RejectUser") & " (" & drpdf("RejectTime") & ")")
                         If Not IsDBNull(drpdf("RejectRemarks")) Then
-                            sb.AppendLine("-" & drpdf("RejectRemarks") & "")
+                            sb.AppendLine("-" & HttpUtility.HtmlEncode(drpdf("RejectRemarks").ToString) & "")
                         End If
                         sb.AppendLine("</td>")
                     ElseIf Not IsDBNull(drpdf("OMITTIME")) Or Not IsDBNull(drpdf("OMITUSER")) Then
@@ -442,7 +442,7 @@ Partial Class NS_MedicationSheet
                                 sb.AppendLine("</tr>")
                                 sb.AppendLine("<tr>")
                                 sb.AppendLine("<th colspan='3' style='background-color: #c7bfbf;font-size: 11px;' class='StoppedMedicine'>" & "Discontinued date: " & dtSchedule.Rows(0)("discontdate").ToString() & "<br />" & "Discontinued by : " & dtSchedule.Rows(0)("USERNAME").ToString() & "")
-                                sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString() & "</th>")
+                                sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & HttpUtility.HtmlEncode(dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString()) & "</th>")
                                 sb.AppendLine("</tr>")
 
                             ElseIf dtSchedule.Rows(0)("AdvStatus") = "2" Then
@@ -487,7 +487,7 @@ Partial Class NS_MedicationSheet
                                     sb.AppendLine("</tr>")
                                     sb.AppendLine("<tr>")
                                     sb.AppendLine("<th colspan='3' style='background-color: #c7bfbf;font-size: 11px;' class='StoppedMedicine'>" & "Discontinued date: " & dtSchedule.Rows(0)("discontdate").ToString() & "<br />" & "Discontinued by : " & dtSchedule.Rows(0)("USERNAME").ToString() & "")
-                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString() & "</th>")
+                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & HttpUtility.HtmlEncode(dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString()) & "</th>")
                                     sb.AppendLine("</tr>")
                                 End If
                             End If
@@ -540,7 +540,7 @@ Partial Class NS_MedicationSheet
                                     sb.AppendLine("</tr>")
                                     sb.AppendLine("<tr>")
                                     sb.AppendLine("<th colspan='3' style='background-color: #c7bfbf;font-size: 11px;' class='StoppedMedicine'>" & "Discontinued date: " & dtSchedule.Rows(0)("discontdate").ToString() & "<br />" & "Discontinued by : " & dtSchedule.Rows(0)("USERNAME").ToString() & "")
-                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString() & "</th>")
+                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & HttpUtility.HtmlEncode(dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString()) & "</th>")
                                     sb.AppendLine("</tr>")
                                 ElseIf dtSchedule.Rows(0)("AdvStatus") = "2" Then
                                     sb.AppendLine("<tr>")
@@ -586,7 +586,7 @@ Partial Class NS_MedicationSheet
                                     sb.AppendLine("</tr>")
                                     sb.AppendLine("<tr>")
                                     sb.AppendLine("<th colspan='3' style='background-color: #c7bfbf;font-size: 11px;' class='StoppedMedicine'>" & "Discontinued date: " & dtSchedule.Rows(0)("discontdate").ToString() & "<br />" & "Discontinued by : " & dtSchedule.Rows(0)("USERNAME").ToString() & "")
-                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString() & "</th>")
+                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & HttpUtility.HtmlEncode(dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString()) & "</th>")
                                     sb.AppendLine("</tr>")
                                 End If
                             End If
@@ -623,7 +623,7 @@ Partial Class NS_MedicationSheet
 
 
                             For logIndex = 0 To Dates.Length - 1 Step 1
-                                drImage = dtDrugs.Select("IT_CODE='" + Itcode + "'").Where(
+                                drImage = dtDrugs.Select("IT_CODE='" & Itcode & "' and DO_CODE='" & Docode & "' and PDC_SLNO='" & Docodetemp & "'").Where(
                                 Function(row) (CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) = Dates(logIndex)) And (CDate(row("PTD_DATETIME")).ToString("HH:mm", Globalization.CultureInfo.InvariantCulture) = Times(Xlog))).FirstOrDefault()
 
                                 sb.AppendLine("<td class='TableData'>")
@@ -633,7 +633,7 @@ Partial Class NS_MedicationSheet
                                             If drImage("ISTESTDOSE") = "Y" Then
                                                 sb.AppendLine("(TestDose")
                                                 If Not IsDBNull(drImage("PTC_TESTDOSEREMARK")) Then
-                                                    sb.AppendLine("-" & drImage("PTC_TESTDOSEREMARK") & ")")
+                                                    sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("PTC_TESTDOSEREMARK").ToString) & ")")
                                                 Else
                                                     sb.AppendLine(")")
                                                 End If
@@ -644,7 +644,7 @@ Partial Class NS_MedicationSheet
                                     ElseIf Not IsDBNull(drImage("RejectTime")) Or Not IsDBNull(drImage("RejectUser")) Then
                                         sb.AppendLine("<img src='../Img/delete.png' style='width: 12px; height: 12px;' title='Refused'/>" & drImage("RejectUser") & " (" & drImage("RejectTime") & ")")
                                         If Not IsDBNull(drImage("RejectRemarks")) Then
-                                            sb.AppendLine("-" & drImage("RejectRemarks") & "")
+                                            sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("RejectRemarks").ToString) & "")
                                         End If
                                     ElseIf Not IsDBNull(drImage("OMITTIME")) Or Not IsDBNull(drImage("OMITUSER")) Then
                                         sb.AppendLine("<img src='../Img/OMIT.png' style='width: 12px; height: 12px;' title='OMIT'/>" & drImage("OMITUSER") & " (" & drImage("OMITTIME") & ")")
@@ -737,7 +737,7 @@ Partial Class NS_MedicationSheet
                                     sb.AppendLine("</tr>")
                                     sb.AppendLine("<tr>")
                                     sb.AppendLine("<th colspan='3' style='background-color: #c7bfbf;font-size: 11px;' class='StoppedMedicine'>" & "Discontinued date: " & dtSchedule.Rows(0)("discontdate").ToString() & "<br />" & "Discontinued by : " & dtSchedule.Rows(0)("USERNAME").ToString() & "")
-                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString() & "</th>")
+                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & HttpUtility.HtmlEncode(dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString()) & "</th>")
                                     sb.AppendLine("</tr>")
                                 ElseIf dtSchedule.Rows(0)("AdvStatus") = "2" Then
                                     sb.AppendLine("<tr>")
@@ -788,7 +788,7 @@ Partial Class NS_MedicationSheet
                                     sb.AppendLine("</tr>")
                                     sb.AppendLine("<tr>")
                                     sb.AppendLine("<th colspan='3' style='background-color: #c7bfbf;font-size: 11px;' class='StoppedMedicine'>" & "Discontinued date: " & dtSchedule.Rows(0)("discontdate").ToString() & "<br />" & "Discontinued by : " & dtSchedule.Rows(0)("USERNAME").ToString() & "")
-                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString() & "</th>")
+                                    sb.AppendLine("<br /><u>Discontinued reason</u> <br />" & HttpUtility.HtmlEncode(dtSchedule.Rows(0)("IMC_DISCONTINUEDREASON").ToString()) & "</th>")
                                     sb.AppendLine("</tr>")
                                 ElseIf dtSchedule.Rows(0)("OTHER_DESC").ToString().ToUpper() = "STAT" Then
                                     sb.AppendLine("<tr>")
@@ -842,7 +842,7 @@ Partial Class NS_MedicationSheet
                             sb.AppendLine("<td class='TableData'>" + Times(Xlog) + "</td>")
 
                             For logIndex = 0 To Dates.Length - 1 Step 1
-                                drImage = dtDrugs.Select("IT_CODE='" + Itcode + "'").Where(
+                                drImage = dtDrugs.Select("IT_CODE='" & Itcode & "' and DO_CODE='" & Docode & "' and PDC_SLNO='" & Docodetemp & "'").Where(
                                 Function(row) (CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) = Dates(logIndex)) And (CDate(row("PTD_DATETIME")).ToString("HH:mm", Globalization.CultureInfo.InvariantCulture) = Times(Xlog))).FirstOrDefault()
                                 sb.AppendLine("<td class='TableData'>")
                                 If Not IsNothing(drImage) Then
@@ -851,7 +851,7 @@ Partial Class NS_MedicationSheet
                                             If drImage("ISTESTDOSE") = "Y" Then
                                                 sb.AppendLine("(TestDose")
                                                 If Not IsDBNull(drImage("PTC_TESTDOSEREMARK")) Then
-                                                    sb.AppendLine("-" & drImage("PTC_TESTDOSEREMARK") & ")")
+                                                    sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("PTC_TESTDOSEREMARK").ToString) & ")")
                                                 Else
                                                     sb.AppendLine(")")
                                                 End If
@@ -867,7 +867,7 @@ Partial Class NS_MedicationSheet
                                     ElseIf Not IsDBNull(drImage("RejectTime")) Or Not IsDBNull(drImage("RejectUser")) Then
                                         sb.AppendLine("<img src='../Img/delete.png' style='width: 12px; height: 12px;' title='Refused'/>" & drImage("RejectUser") & " (" & drImage("RejectTime") & ")")
                                         If Not IsDBNull(drImage("RejectRemarks")) Then
-                                            sb.AppendLine("-" & drImage("RejectRemarks") & "")
+                                            sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("RejectRemarks").ToString) & "")
                                         End If
                                     ElseIf Not IsDBNull(drImage("OMITTIME")) Or Not IsDBNull(drImage("OMITUSER")) Then
                                         sb.AppendLine("<img src='../Img/OMIT.png' style='width: 12px; height: 12px;' title='OMIT'/>" & drImage("OMITUSER") & " (" & drImage("OMITTIME") & ")")
@@ -1143,7 +1143,7 @@ Partial Class NS_MedicationSheet
                                         sb.AppendLine("<img src='../Img/delete.png' style='width: 12px; height: 12px;' title='Rejected'/>" + drImage("RejectUser").ToString + " (")
                                         sb.AppendLine(CDate(drImage("RejectTime")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture) + ") ")
                                         If Not IsDBNull(drImage("RejectRemarks")) Then
-                                            sb.AppendLine("-" & drImage("RejectRemarks") & "")
+                                            sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("RejectRemarks").ToString) & "")
                                         End If
                                     ElseIf Not IsDBNull(drImage("OMITTIME")) Or Not IsDBNull(drImage("OMITUSER")) Then
                                         sb.AppendLine("<img src='../Img/Omit.png' style='width: 12px; height: 12px;' title='OMIT'/>" + drImage("OMITUSER").ToString + " (")
@@ -1238,7 +1238,7 @@ Partial Class NS_MedicationSheet
                                         sb.AppendLine("<img src='../Img/delete.png' style='width: 12px; height: 12px;' title='Rejected'/>" + drImage("RejectUser").ToString + " (")
                                         sb.AppendLine(CDate(drImage("RejectTime")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture) + ") ")
                                         If Not IsDBNull(drImage("RejectRemarks")) Then
-                                            sb.AppendLine("-" & drImage("RejectRemarks") & "")
+                                            sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("RejectRemarks").ToString) & "")
                                         End If
                                     ElseIf Not IsDBNull(drImage("OMITTIME")) Or Not IsDBNull(drImage("OMITUSER")) Then
                                         sb.AppendLine("<img src='../Img/Omit.png' style='width: 12px; height: 12px;' title='OMIT'/>" + drImage("OMITUSER").ToString + " (")

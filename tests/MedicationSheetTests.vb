@@ -15,6 +15,8 @@ Public Class MedicationSheetTests
         Dose("T1-IP", "T1-REG", #1/10/2026 6:00:00 AM#, "ptd_giventime", #1/10/2026 6:20:00 AM#, "givuser", "Nurse Dee",
              "istestdose", "Y", "ptc_testdoseremark", "no reaction", "ptd_doubleverifiedtime", #1/10/2026 6:25:00 AM#, "ptc_doubleverifieduser", "Nurse Eve")
         Dose("T1-IP", "T1-REG", #1/11/2026 6:00:00 AM#, "ptd_omittime", #1/11/2026 6:30:00 AM#, "omituser", "Nurse Fay", "omitreason", "Nil by mouth")
+        Prescribe("T1-IP", "T1-REG", "REGDRUG HIGH RISK", "R", "pdc_slno", "2")
+        Dose("T1-IP", "T1-REG", #1/10/2026 6:00:00 AM#, "pdc_slno", "2", "ptd_rejectedtime", #1/10/2026 6:10:00 AM#, "rejectuser", "Nurse Ned", "rejectremarks", "BP < 90")
 
         Dim html As String = Page("IpNo=T1-IP&Pt_No=T1-PT")
 
@@ -39,6 +41,9 @@ Public Class MedicationSheetTests
         Assert.Contains("Cross Checked By *", regular)
         Assert.Contains("Nurse Eve (" & vbLf & "06:25)", regular)
         Assert.Contains("title='OMIT'/>Nurse Fay (06:30)" & vbLf & "-Nil by mouth", regular)
+        Dim secondRegular As String = Block(html.Substring(html.IndexOf(regular) + regular.Length), "REGDRUG HIGH RISK")
+        Assert.Contains("title='Refused'/>Nurse Ned (06:10)" & vbLf & "-BP &lt; 90", secondRegular)
+        Assert.DoesNotContain("Nurse Dee", secondRegular)
         Assert.Contains("* Cross check of 2nd nurse in high risk medication", html)
         Assert.Contains("<label style='float: left; margin-left: 1px;'>Omit</label>", html)
     End Sub
