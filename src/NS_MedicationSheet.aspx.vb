@@ -94,7 +94,7 @@ Partial Class NS_MedicationSheet
                         Dates = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
-                        Array.Sort(Times)
+                        Array.Sort(Times, Function(x, y) Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture)))
                         sb.AppendLine("<div id='divMedicine'>")
                         sb.AppendLine("<div id='divScheduleDet' class='MedLeftDiv'>")
                         sb.AppendLine("<table class='TableData FS11 TableDataHover'>")
@@ -161,7 +161,7 @@ Partial Class NS_MedicationSheet
                         Dates = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
-                        Array.Sort(Times)
+                        Array.Sort(Times, Function(x, y) Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture)))
                         sb.AppendLine("<div class='Clear'> </div>")
                         sb.AppendLine("<div id='divMedicine'>")
 
@@ -417,6 +417,8 @@ Partial Class NS_MedicationSheet
                             sb.AppendLine("-" & drpdf("RMC_DESC") & "")
                         End If
                         sb.AppendLine("</td>")
+                    Else
+                        sb.AppendLine("<td class='TableData'></td>")
                     End If
 
                     'Nurse sign
@@ -1087,7 +1089,7 @@ Partial Class NS_MedicationSheet
                         Dates = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
-                        Array.Sort(Times)
+                        Array.Sort(Times, Function(x, y) Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture)))
                         sb.AppendLine("<div class='Clear'> </div>")
                         sb.AppendLine("<div id='divMedicine'>")
                         sb.AppendLine("<div id='divScheduleDet' class='MedLeftDiv'>")
@@ -1141,13 +1143,13 @@ Partial Class NS_MedicationSheet
                                         sb.AppendLine(CDate(drImage("PTD_GIVENTIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture) + ") ")
                                     ElseIf Not IsDBNull(drImage("RejectTime")) Or Not IsDBNull(drImage("RejectUser")) Then
                                         sb.AppendLine("<img src='../Img/delete.png' style='width: 12px; height: 12px;' title='Rejected'/>" + drImage("RejectUser").ToString + " (")
-                                        sb.AppendLine(CDate(drImage("RejectTime")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture) + ") ")
+                                        sb.AppendLine(If(IsDBNull(drImage("RejectTime")), "", CDate(drImage("RejectTime")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)) + ") ")
                                         If Not IsDBNull(drImage("RejectRemarks")) Then
                                             sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("RejectRemarks").ToString) & "")
                                         End If
                                     ElseIf Not IsDBNull(drImage("OMITTIME")) Or Not IsDBNull(drImage("OMITUSER")) Then
                                         sb.AppendLine("<img src='../Img/Omit.png' style='width: 12px; height: 12px;' title='OMIT'/>" + drImage("OMITUSER").ToString + " (")
-                                        sb.AppendLine(CDate(drImage("OMITTIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture) + ") ")
+                                        sb.AppendLine(If(IsDBNull(drImage("OMITTIME")), "", CDate(drImage("OMITTIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)) + ") ")
                                         If Not IsDBNull(drImage("RMC_DESC")) Then
                                             sb.AppendLine("-" & drImage("RMC_DESC") & "")
                                         End If
@@ -1185,7 +1187,7 @@ Partial Class NS_MedicationSheet
                         Dates = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
-                        Array.Sort(Times)
+                        Array.Sort(Times, Function(x, y) Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture)))
                         sb.AppendLine("<div class='Clear'> </div>")
                         sb.AppendLine("<div id='divMedicine'>")
                         sb.AppendLine("<div id='divScheduleDet' class='MedLeftDiv'>")
@@ -1236,13 +1238,13 @@ Partial Class NS_MedicationSheet
                                         sb.AppendLine(CDate(drImage("PTD_GIVENTIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture) + ") ")
                                     ElseIf Not IsDBNull(drImage("RejectTime")) Or Not IsDBNull(drImage("RejectUser")) Then
                                         sb.AppendLine("<img src='../Img/delete.png' style='width: 12px; height: 12px;' title='Rejected'/>" + drImage("RejectUser").ToString + " (")
-                                        sb.AppendLine(CDate(drImage("RejectTime")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture) + ") ")
+                                        sb.AppendLine(If(IsDBNull(drImage("RejectTime")), "", CDate(drImage("RejectTime")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)) + ") ")
                                         If Not IsDBNull(drImage("RejectRemarks")) Then
                                             sb.AppendLine("-" & HttpUtility.HtmlEncode(drImage("RejectRemarks").ToString) & "")
                                         End If
                                     ElseIf Not IsDBNull(drImage("OMITTIME")) Or Not IsDBNull(drImage("OMITUSER")) Then
                                         sb.AppendLine("<img src='../Img/Omit.png' style='width: 12px; height: 12px;' title='OMIT'/>" + drImage("OMITUSER").ToString + " (")
-                                        sb.AppendLine(CDate(drImage("OMITTIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture) + ") ")
+                                        sb.AppendLine(If(IsDBNull(drImage("OMITTIME")), "", CDate(drImage("OMITTIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)) + ") ")
                                         If Not IsDBNull(drImage("RMC_DESC")) Then
                                             sb.AppendLine("-" & drImage("RMC_DESC") & "")
                                         End If
@@ -1362,7 +1364,7 @@ Partial Class NS_MedicationSheet
                 End If
                 sb.Append("<td >Admit Date</td>")
                 If Not IsDBNull(dt.Rows(0)("AdmitDate")) Then
-                    sb.Append("<td><strong>" & gen.GetDateString(CDate(dt.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:m:ss tt") & "</strong></td>")
+                    sb.Append("<td><strong>" & gen.GetDateString(CDate(dt.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:mm:ss tt") & "</strong></td>")
                 Else
                     sb.Append("<td><strong></strong></td>")
                 End If
@@ -1412,6 +1414,7 @@ Partial Class NS_MedicationSheet
 
 
         Catch ex As Exception
+            gen.AddToLogFile(("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl), ex, "", "")
             Return Nothing
         End Try
     End Function
