@@ -117,10 +117,10 @@ Partial Class NS_MedicationSheet
                         sb.AppendLine("<th colspan='" & colCount & "'>Date</th></tr>")
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td></td>")
-                        Dim dtimg As DateTime
+                        Dim scheduleDate As DateTime
                         For logIndex = 0 To Dates.Length - 1 Step 1
-                            gen.ConvertToDate(Dates(logIndex), dtimg, "dd/MM/yyyy")
-                            sb.AppendLine("<td class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
+                            gen.ConvertToDate(Dates(logIndex), scheduleDate, "dd/MM/yyyy")
+                            sb.AppendLine("<td class='TableData' style='font-weight:bold;'>" & gen.GetDateString(scheduleDate, "dd/MM") & "</td>")
                         Next
                         sb.AppendLine("</tr>")
                         sb.AppendLine("<tr><th>Time</th>")
@@ -185,10 +185,10 @@ Partial Class NS_MedicationSheet
                         sb.AppendLine("<th colspan='" & colCount & "'>Date</th></tr>")
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td></td>")
-                        Dim dtimg As DateTime
+                        Dim scheduleDate As DateTime
                         For logIndex = 0 To Dates.Length - 1 Step 1
-                            gen.ConvertToDate(Dates(logIndex), dtimg, "dd/MM/yyyy")
-                            sb.AppendLine("<td class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
+                            gen.ConvertToDate(Dates(logIndex), scheduleDate, "dd/MM/yyyy")
+                            sb.AppendLine("<td class='TableData' style='font-weight:bold;'>" & gen.GetDateString(scheduleDate, "dd/MM") & "</td>")
                         Next
                         sb.AppendLine("</tr>")
                         sb.AppendLine("<tr><th>Time</th>")
@@ -254,7 +254,7 @@ Partial Class NS_MedicationSheet
 
         Dim dt As DataTable
         Dim objsettings As SettingsBLL
-        Dim BroughtDrug As Boolean = False
+        Dim CrossCheckNeeded As Boolean = False
         Dim Dates As [String]()
         Dim colCount As Integer
         Dim dtSchedule As DataTable
@@ -264,11 +264,11 @@ Partial Class NS_MedicationSheet
         Dim Docode As String = ""
         dtHospital = New DataTable
         objHospital = New HospitalBLL
-        Dim HospitalName, Docodetemp As String
+        Dim HospitalName, Slno As String
         Dim HospitalAddress As String = ""
         Dim IpNo As String
         Dim DateOrder, DateOrderSlno, StrDateorder As String
-        Docodetemp = ""
+        Slno = ""
         dtSchedule = New DataTable
         objsettings = New SettingsBLL
         objHospitalSettings = New HospitalSettingsDto
@@ -389,21 +389,21 @@ Partial Class NS_MedicationSheet
                     sb.AppendLine("<td class='TableData'>" & drpdf("DOC_NAME") & "</td>")
                     sb.AppendLine("<td class='TableData'></td>")
 
-                    Dim sbtestDose As String = ""
+                    Dim givenText As String = ""
                     If Not IsDBNull(drpdf("ISTESTDOSE")) AndAlso drpdf("ISTESTDOSE") = "Y" Then
-                        sbtestDose = "(TestDose"
+                        givenText = "(TestDose"
                         If Not IsDBNull(drpdf("PTC_TESTDOSEREMARK")) Then
-                            sbtestDose = sbtestDose & " -" & HttpUtility.HtmlEncode(drpdf("PTC_TESTDOSEREMARK").ToString) & ")"
+                            givenText = givenText & " -" & HttpUtility.HtmlEncode(drpdf("PTC_TESTDOSEREMARK").ToString) & ")"
                         Else
-                            sbtestDose = sbtestDose & ")"
+                            givenText = givenText & ")"
                         End If
                     End If
 
-                    sbtestDose = IIf(Not IsDBNull(drpdf("GIVUSER")), "<img src='../Img/Approved.png' style='width: 12px; height: 12px;' title='Given'/>" & sbtestDose & drpdf("GIVUSER"), (sbtestDose & drpdf("GIVUSER")))
+                    givenText = IIf(Not IsDBNull(drpdf("GIVUSER")), "<img src='../Img/Approved.png' style='width: 12px; height: 12px;' title='Given'/>" & givenText & drpdf("GIVUSER"), (givenText & drpdf("GIVUSER")))
 
-                    If sbtestDose <> String.Empty Then
+                    If givenText <> String.Empty Then
 
-                        sb.AppendLine("<td class='TableData'>" & sbtestDose & "</td>")
+                        sb.AppendLine("<td class='TableData'>" & givenText & "</td>")
 
                     ElseIf Not IsDBNull(drpdf("RejectTime")) Or Not IsDBNull(drpdf("RejectUser")) Then
                         sb.AppendLine("<td class='TableData'>" & "<img src='../Img/delete.png' style='width: 12px; height: 12px;' title='Refused'/>" & drpdf("RejectUser") & " (" & drpdf("RejectTime") & ")")
@@ -506,10 +506,10 @@ Partial Class NS_MedicationSheet
                 sb.AppendLine("<span class='MainTitle'>SOS DRUGS</span>")
                 For Each dr In dtDrugs.Rows
 
-                    If Itcode <> dr("IT_CODE") Or Docode <> dr("DO_CODE") Or Docodetemp <> dr("PDC_SLNO") Then
+                    If Itcode <> dr("IT_CODE") Or Docode <> dr("DO_CODE") Or Slno <> dr("PDC_SLNO") Then
                         Itcode = dr("IT_CODE")
                         Docode = dr("DO_CODE")
-                        Docodetemp = dr("PDC_SLNO")
+                        Slno = dr("PDC_SLNO")
                         Dates = dtDrugs.Select("IT_CODE='" & dr("IT_CODE") & "' and DO_CODE='" & dr("DO_CODE") & "' and PDC_SLNO='" & dr("PDC_SLNO") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtDrugs.Select("IT_CODE='" & dr("IT_CODE") & "' and DO_CODE='" & dr("DO_CODE") & "'  and PDC_SLNO='" & dr("PDC_SLNO") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("HH:mm", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
@@ -603,16 +603,16 @@ Partial Class NS_MedicationSheet
                         sb.AppendLine("<th colspan='" & colCount * 2 & "'>Date</th></tr>")
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td></td>")
-                        Dim dtimg As DateTime
+                        Dim scheduleDate As DateTime
                         For logIndex = 0 To Dates.Length - 1 Step 1
-                            gen.ConvertToDate(Dates(logIndex), dtimg, "dd/MM/yyyy")
-                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
+                            gen.ConvertToDate(Dates(logIndex), scheduleDate, "dd/MM/yyyy")
+                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(scheduleDate, "dd/MM") & "</td>")
 
                         Next
                         sb.AppendLine("</tr>")
                         sb.AppendLine("<tr><th>Time</th>")
                         If dr("CMC_DOUBLEVERIFICATION") = "Y" Then
-                            BroughtDrug = True
+                            CrossCheckNeeded = True
 
                             sb.AppendLine("<th>Given By</th>")
                             sb.AppendLine("<th colspan='" & colCount * 2 & "' style='color: red;'>Cross Checked By *</th></tr>")
@@ -625,7 +625,7 @@ Partial Class NS_MedicationSheet
 
 
                             For logIndex = 0 To Dates.Length - 1 Step 1
-                                drImage = dtDrugs.Select("IT_CODE='" & Itcode & "' and DO_CODE='" & Docode & "' and PDC_SLNO='" & Docodetemp & "'").Where(
+                                drImage = dtDrugs.Select("IT_CODE='" & Itcode & "' and DO_CODE='" & Docode & "' and PDC_SLNO='" & Slno & "'").Where(
                                 Function(row) (CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) = Dates(logIndex)) And (CDate(row("PTD_DATETIME")).ToString("HH:mm", Globalization.CultureInfo.InvariantCulture) = Times(Xlog))).FirstOrDefault()
 
                                 sb.AppendLine("<td class='TableData'>")
@@ -695,16 +695,16 @@ Partial Class NS_MedicationSheet
             End If
             Itcode = ""
             Docode = ""
-            Docodetemp = ""
+            Slno = ""
             If dt.Select("PDC_SOS='N' AND PTC_ONCEONLY='N'").Count > 0 Then
                 dtDrugs = dt.Select("PDC_SOS='N' AND PTC_ONCEONLY='N'", StrDateorder).CopyToDataTable()
                 sb.AppendLine("<div class='MainTitle'>REGULAR PRESCRIPTION</div>")
 
                 For Each dr In dtDrugs.Rows
-                    If Itcode <> dr("IT_CODE") Or Docode <> dr("DO_CODE") Or Docodetemp <> dr("PDC_SLNO") Then
+                    If Itcode <> dr("IT_CODE") Or Docode <> dr("DO_CODE") Or Slno <> dr("PDC_SLNO") Then
                         Itcode = dr("IT_CODE").ToString()
                         Docode = dr("DO_CODE").ToString()
-                        Docodetemp = dr("PDC_SLNO").ToString()
+                        Slno = dr("PDC_SLNO").ToString()
                         Dates = dtDrugs.Select("IT_CODE='" & dr("IT_CODE") & "' and DO_CODE='" & dr("DO_CODE") & "' and PDC_SLNO='" & dr("PDC_SLNO") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtDrugs.Select("IT_CODE='" & dr("IT_CODE") & "' and DO_CODE='" & dr("DO_CODE") & "' and PDC_SLNO='" & dr("PDC_SLNO") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("HH:mm", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
@@ -825,15 +825,15 @@ Partial Class NS_MedicationSheet
                         sb.AppendLine("<th colspan='" & colCount * 2 & "'>Date</th></tr>")
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td style='width:40px;'></td>")
-                        Dim dtimg As DateTime
+                        Dim scheduleDate As DateTime
                         For logIndex = 0 To Dates.Length - 1 Step 1
-                            gen.ConvertToDate(Dates(logIndex), dtimg, "dd/MM/yyyy")
-                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
+                            gen.ConvertToDate(Dates(logIndex), scheduleDate, "dd/MM/yyyy")
+                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(scheduleDate, "dd/MM") & "</td>")
                         Next
                         sb.AppendLine("</tr>")
                         sb.AppendLine("<tr><th>Time</th>")
                         If dr("CMC_DOUBLEVERIFICATION") = "Y" Then
-                            BroughtDrug = True
+                            CrossCheckNeeded = True
                             sb.AppendLine("<th >Given By</th>")
                             sb.AppendLine("<th colspan='" & colCount * 2 & "' style='color: red;'>Cross Checked By *</th></tr>")
                         Else
@@ -844,7 +844,7 @@ Partial Class NS_MedicationSheet
                             sb.AppendLine("<td class='TableData'>" + Times(Xlog) + "</td>")
 
                             For logIndex = 0 To Dates.Length - 1 Step 1
-                                drImage = dtDrugs.Select("IT_CODE='" & Itcode & "' and DO_CODE='" & Docode & "' and PDC_SLNO='" & Docodetemp & "'").Where(
+                                drImage = dtDrugs.Select("IT_CODE='" & Itcode & "' and DO_CODE='" & Docode & "' and PDC_SLNO='" & Slno & "'").Where(
                                 Function(row) (CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) = Dates(logIndex)) And (CDate(row("PTD_DATETIME")).ToString("HH:mm", Globalization.CultureInfo.InvariantCulture) = Times(Xlog))).FirstOrDefault()
                                 sb.AppendLine("<td class='TableData'>")
                                 If Not IsNothing(drImage) Then
@@ -901,7 +901,7 @@ Partial Class NS_MedicationSheet
                 Next
                 sb.AppendLine("<div class='Clear'> </div>")
 
-                If BroughtDrug = True Then
+                If CrossCheckNeeded = True Then
                     sb.AppendLine("<div style='color: red;' >* Cross check of 2nd nurse in high risk medication</div>")
                 Else
                     sb.AppendLine("<div></div>")
@@ -937,7 +937,7 @@ Partial Class NS_MedicationSheet
         Dim dtInpatientAdmissonDetails As New DataTable
         Dim objIpBll As New InPatientBLL
 
-        Dim BroughtDrug As Boolean = False
+        Dim CrossCheckNeeded As Boolean = False
         Dim Dates As [String]()
         Dim colCount As Integer
         Dim dtSchedule As DataTable
@@ -1112,16 +1112,16 @@ Partial Class NS_MedicationSheet
                         sb.AppendLine("<th colspan='" & colCount * 2 & "'>Date</th></tr>")
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td></td>")
-                        Dim dtimg As DateTime
+                        Dim scheduleDate As DateTime
                         For logIndex = 0 To Dates.Length - 1 Step 1
-                            gen.ConvertToDate(Dates(logIndex), dtimg, "dd/MM/yyyy")
-                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
+                            gen.ConvertToDate(Dates(logIndex), scheduleDate, "dd/MM/yyyy")
+                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(scheduleDate, "dd/MM") & "</td>")
 
                         Next
                         sb.AppendLine("</tr>")
                         sb.AppendLine("<tr><th>Time</th>")
                         If dr("CMC_DOUBLEVERIFICATION") = "Y" Then
-                            BroughtDrug = True
+                            CrossCheckNeeded = True
 
                             sb.AppendLine("<th>Given By</th>")
                             sb.AppendLine("<th colspan='" & colCount * 2 & "' style='color: red;'>Cross Checked By *</th></tr>")
@@ -1209,15 +1209,15 @@ Partial Class NS_MedicationSheet
                         sb.AppendLine("<table class='TableData FS11 TableDataHover' style='width:100%'>")
                         sb.AppendLine("<th colspan='" & colCount * 2 & "'>Date</th></tr>")
                         sb.AppendLine("<tr>")
-                        Dim dtimg As DateTime
+                        Dim scheduleDate As DateTime
                         For logIndex = 0 To Dates.Length - 1 Step 1
-                            gen.ConvertToDate(Dates(logIndex), dtimg, "dd/MM/yyyy")
-                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(dtimg, "dd/MM") & "</td>")
+                            gen.ConvertToDate(Dates(logIndex), scheduleDate, "dd/MM/yyyy")
+                            sb.AppendLine("<td colspan='2' class='TableData' style='font-weight:bold;'>" & gen.GetDateString(scheduleDate, "dd/MM") & "</td>")
 
                         Next
                         sb.AppendLine("</tr>")
                         If dr("CMC_DOUBLEVERIFICATION") = "Y" Then
-                            BroughtDrug = True
+                            CrossCheckNeeded = True
                             sb.AppendLine("<th >Given By</th>")
                             sb.AppendLine("<th colspan='" & colCount * 2 & "' style='color: red;'>Cross Checked By *</th></tr>")
                         Else
@@ -1271,7 +1271,7 @@ Partial Class NS_MedicationSheet
                 Next
                 sb.AppendLine("<div class='Clear'> </div>")
 
-                If BroughtDrug = True Then
+                If CrossCheckNeeded = True Then
                     sb.AppendLine("<div style='color: red;' id='divMedicine'>* Cross check of 2nd nurse in high risk medication</div>")
                 Else
                     sb.AppendLine("<divid='divMedicine'></div>")
@@ -1289,10 +1289,10 @@ Partial Class NS_MedicationSheet
     Public Function GenarateIpPatientInfo(Optional type As String = "") As String
         Dim dt As DataTable = New DataTable()
         Dim dtpt As DataTable
-        Dim objVisitBLL As New Cylaza.Mediware.CAS.Domain.InPatientBLL
+        Dim objIpBll As New Cylaza.Mediware.CAS.Domain.InPatientBLL
         Dim sb As New System.Text.StringBuilder
         Dim gen As New GenFunction
-        Dim ipno As DataTable = New DataTable()
+        Dim dtAdmissions As DataTable = New DataTable()
         Try
             sb.Append("")
             sb.Append("<table width='100%' class='CommonTable  TableData' cellspacing='0' cellpadding='0' style='margin-top:0px;border-collapse:collapse;'>")
@@ -1300,40 +1300,40 @@ Partial Class NS_MedicationSheet
             sb.Append("<td>Patient ID</td>")
 
             If Request("ipno") Is Nothing Then
-                ipno = objVisitBLL.GetPatientAdmissonsList(Request("Pt_No"))
-                If ipno.Rows.Count > 0 Then
-                    dt = objVisitBLL.GetInPatientInfo(ipno.Rows(0)("IP_NO").ToString)
+                dtAdmissions = objIpBll.GetPatientAdmissonsList(Request("Pt_No"))
+                If dtAdmissions.Rows.Count > 0 Then
+                    dt = objIpBll.GetInPatientInfo(dtAdmissions.Rows(0)("IP_NO").ToString)
                     sb.Append("<td><strong>" & HttpUtility.HtmlEncode(Request("Pt_No").ToString) & "</strong></td>")
                 End If
             Else
-                dt = objVisitBLL.GetInPatientInfo(Request.QueryString("ipno").ToString)
+                dt = objIpBll.GetInPatientInfo(Request.QueryString("ipno").ToString)
                 sb.Append("<td><strong>" & HttpUtility.HtmlEncode(Request("Pt_No").ToString) & "</strong></td>")
             End If
 
             If dt.Rows.Count > 0 Then
-                Dim GenderAge As String = ""
+                Dim Age As String = ""
                 sb.Append("<td>Gender / Age</td>")
                 If Not IsDBNull(dt.Rows(0)("YearAge")) AndAlso dt.Rows(0)("YearAge") > 0 Then
-                    If GenderAge <> "" Then
-                        GenderAge = GenderAge & ""
+                    If Age <> "" Then
+                        Age = Age & ""
                     End If
-                    GenderAge = GenderAge & dt.Rows(0)("YearAge").ToString & "Y "
+                    Age = Age & dt.Rows(0)("YearAge").ToString & "Y "
                 End If
                 If Not IsDBNull(dt.Rows(0)("MonthAge")) AndAlso dt.Rows(0)("MonthAge") > 0 Then
-                    If GenderAge <> "" Then
-                        GenderAge = GenderAge & ""
+                    If Age <> "" Then
+                        Age = Age & ""
                     End If
-                    GenderAge = GenderAge & dt.Rows(0)("MonthAge").ToString & "M "
+                    Age = Age & dt.Rows(0)("MonthAge").ToString & "M "
                 End If
                 If Not IsDBNull(dt.Rows(0)("DayAge")) AndAlso dt.Rows(0)("DayAge") > 0 Then
-                    If GenderAge <> "" Then
-                        GenderAge = GenderAge & ""
+                    If Age <> "" Then
+                        Age = Age & ""
                     End If
-                    GenderAge = GenderAge & dt.Rows(0)("DayAge").ToString & "D"
+                    Age = Age & dt.Rows(0)("DayAge").ToString & "D"
                 End If
 
                 If Not IsDBNull(dt.Rows(0)("Gender")) Then
-                    sb.Append("<td><strong>" & HttpUtility.HtmlEncode(dt.Rows(0)("Gender").ToString) & "/ " & GenderAge & "</strong></td> ")
+                    sb.Append("<td><strong>" & HttpUtility.HtmlEncode(dt.Rows(0)("Gender").ToString) & "/ " & Age & "</strong></td> ")
                 Else
                     sb.Append("<td><strong></strong></td>")
                 End If
