@@ -249,7 +249,7 @@ Partial Class NS_MedicationSheet
 
         Dim sb As New System.Text.StringBuilder
         Dim drImage As DataRow
-        Dim dtInpatientAdmissonDetails As New DataTable
+        Dim dtInpatientAdmissonDetails As DataTable
         Dim objIpBll As New InPatientBLL
 
         Dim dt As DataTable
@@ -262,16 +262,13 @@ Partial Class NS_MedicationSheet
         Dim Times As [String]()
         Dim Itcode As String = ""
         Dim Docode As String = ""
-        dtHospital = New DataTable
         objHospital = New HospitalBLL
         Dim HospitalName, Slno As String
         Dim HospitalAddress As String = ""
         Dim IpNo As String
         Dim DateOrder, DateOrderSlno, StrDateorder As String
         Slno = ""
-        dtSchedule = New DataTable
         objsettings = New SettingsBLL
-        objHospitalSettings = New HospitalSettingsDto
         Try
 
             sb.Append("")
@@ -432,7 +429,6 @@ Partial Class NS_MedicationSheet
                     sb.AppendLine("</td>")
                     sb.AppendLine("</tr>")
 
-                    dtSchedule = New DataTable
                     dtSchedule = objMedicationSheetBLL.GetLastStatusForPrescribedMedicine(drpdf("IP_NO"), drpdf("DO_CODE"), drpdf("IT_CODE"), drpdf("PDC_SLNO"))
                     If dtSchedule.Rows.Count > 0 Then
                         Dim bValue As Boolean = False
@@ -480,7 +476,6 @@ Partial Class NS_MedicationSheet
                                 sb.AppendLine("</tr>")
                             End If
                         Else
-                            dtSchedule = New DataTable
                             dtSchedule = objMedicationSheetBLL.GetDrugschedulestatus(drpdf("IP_NO"), drpdf("PDC_SLNO"), drpdf("IT_CODE"))
                             If dtSchedule.Rows.Count > 0 Then
                                 If dtSchedule.Rows(0)("PDC_COMPLETED") = "S" Then
@@ -529,7 +524,6 @@ Partial Class NS_MedicationSheet
                         sb.AppendLine("<tr><td>" + gen.GetDateString(CDate(dtDrugs.Select("IT_CODE='" & Itcode & "' and PDC_SLNO='" & dr("PDC_SLNO") & "'").FirstOrDefault()("REQUESTDATE")), "dd/MM/yy HH:mm") + "</td>")
                         sb.AppendLine("<td colspan='2'>" & dr("DOC_NAME") & "</br/><div class='clsMedSheetEnteredBy' >Entered By : " & dr("EnteredBy") & "</div></td></tr>")
 
-                        dtSchedule = New DataTable
                         dtSchedule = objMedicationSheetBLL.GetLastStatusForPrescribedMedicine(dr("IP_NO"), dr("DO_CODE"), dr("IT_CODE"), dr("PDC_SLNO"))
                         If dtSchedule.Rows.Count > 0 Then
                             Dim bValue As Boolean = False
@@ -579,7 +573,6 @@ Partial Class NS_MedicationSheet
                                 End If
                             End If
                         Else
-                            dtSchedule = New DataTable
                             dtSchedule = objMedicationSheetBLL.GetDrugschedulestatus(dr("IP_NO"), dr("PDC_SLNO"), dr("IT_CODE"))
                             If dtSchedule.Rows.Count > 0 Then
                                 If dtSchedule.Rows(0)("PDC_COMPLETED") = "S" Then
@@ -725,8 +718,6 @@ Partial Class NS_MedicationSheet
                         sb.AppendLine("<tr><td>" + gen.GetDateString(CDate(dtDrugs.Select("IT_CODE='" & Itcode & "' and PDC_SLNO='" & dr("PDC_SLNO") & "'").FirstOrDefault()("REQUESTDATE")), "dd/MM/yy HH:mm") + "</td>")
                         sb.AppendLine("<td colspan='2'>" & dr("DOC_NAME") & "</br/><div class='clsMedSheetEnteredBy' >Entered By : " & dr("EnteredBy") & "</div></td></tr>")
 
-                        dtSchedule = New DataTable
-
                         dtSchedule = objMedicationSheetBLL.GetLastStatusForPrescribedMedicine(dr("IP_NO"), dr("DO_CODE"), dr("IT_CODE"), dr("PDC_SLNO"))
                         If dtSchedule.Rows.Count > 0 Then
                             Dim bValue As Boolean = False
@@ -781,7 +772,6 @@ Partial Class NS_MedicationSheet
                                 End If
                             End If
                         Else
-                            dtSchedule = New DataTable
                             dtSchedule = objMedicationSheetBLL.GetDrugschedulestatus(dr("IP_NO"), dr("PDC_SLNO"), dr("IT_CODE"))
                             If dtSchedule.Rows.Count > 0 Then
                                 If dtSchedule.Rows(0)("PDC_COMPLETED") = "S" Then
@@ -913,8 +903,7 @@ Partial Class NS_MedicationSheet
 
             divMedication.InnerHtml = sb.ToString
             If dt.Select("PTD_OMITTIME is not null").Count > 0 Then
-                Dim dtOmitList As New DataTable
-                dtOmitList = dt.Select("PTD_OMITTIME is not null").CopyToDataTable()
+                Dim dtOmitList As DataTable = dt.Select("PTD_OMITTIME is not null").CopyToDataTable()
                 rptDrugsOmitted.DataSource = dtOmitList
                 rptDrugsOmitted.DataBind()
                 DivOmitList.Visible = True
@@ -934,7 +923,7 @@ Partial Class NS_MedicationSheet
 
         Dim sb As New System.Text.StringBuilder
         Dim drImage As DataRow
-        Dim dtInpatientAdmissonDetails As New DataTable
+        Dim dtInpatientAdmissonDetails As DataTable
         Dim objIpBll As New InPatientBLL
 
         Dim CrossCheckNeeded As Boolean = False
@@ -943,7 +932,6 @@ Partial Class NS_MedicationSheet
         Dim dtSchedule As DataTable
         Dim Times As [String]()
         Dim Itcode As String = ""
-        dtHospital = New DataTable
         objHospital = New HospitalBLL
         Dim HospitalName As String
         Dim HospitalAddress As String = ""
@@ -1292,7 +1280,7 @@ Partial Class NS_MedicationSheet
         Dim objIpBll As New Cylaza.Mediware.CAS.Domain.InPatientBLL
         Dim sb As New System.Text.StringBuilder
         Dim gen As New GenFunction
-        Dim dtAdmissions As DataTable = New DataTable()
+        Dim dtAdmissions As DataTable
         Try
             sb.Append("")
             sb.Append("<table width='100%' class='CommonTable  TableData' cellspacing='0' cellpadding='0' style='margin-top:0px;border-collapse:collapse;'>")
@@ -1349,7 +1337,7 @@ Partial Class NS_MedicationSheet
 
                 sb.Append("<td >DOB</td>")
                 If Not IsDBNull(dt.Rows(0)("PTD_DOB")) Then
-                    sb.Append(" <td><strong>" & gen.GetDateString(CDate(dt.Rows(0)("PTD_DOB").ToString), "dd/MM/yyyy") & "</strong></td>")
+                    sb.Append(" <td><strong>" & gen.GetDateString(CDate(dt.Rows(0)("PTD_DOB")), "dd/MM/yyyy") & "</strong></td>")
                 Else
                     sb.Append(" <td><strong></strong></td>")
                 End If
