@@ -94,7 +94,7 @@ Partial Class NS_MedicationSheet
                         Dates = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
-                        Array.Sort(Times, Function(x, y) Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture)))
+                        Array.Sort(Times, AddressOf CompareClockTimes)
                         sb.AppendLine("<div id='divMedicine'>")
                         sb.AppendLine("<div id='divScheduleDet' class='MedLeftDiv'>")
                         sb.AppendLine("<table class='TableData FS11 TableDataHover'>")
@@ -161,7 +161,7 @@ Partial Class NS_MedicationSheet
                         Dates = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
-                        Array.Sort(Times, Function(x, y) Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture)))
+                        Array.Sort(Times, AddressOf CompareClockTimes)
                         sb.AppendLine("<div class='Clear'> </div>")
                         sb.AppendLine("<div id='divMedicine'>")
 
@@ -1077,7 +1077,7 @@ Partial Class NS_MedicationSheet
                         Dates = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
-                        Array.Sort(Times, Function(x, y) Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture)))
+                        Array.Sort(Times, AddressOf CompareClockTimes)
                         sb.AppendLine("<div class='Clear'> </div>")
                         sb.AppendLine("<div id='divMedicine'>")
                         sb.AppendLine("<div id='divScheduleDet' class='MedLeftDiv'>")
@@ -1175,7 +1175,7 @@ Partial Class NS_MedicationSheet
                         Dates = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
                         colCount = Dates.Length
                         Times = dtSchedule.Select("IT_CODE='" & dr("IT_CODE") & "'").[Select](Function(row) CDate(row("PTD_DATETIME")).ToString("hh:mm tt", Globalization.CultureInfo.InvariantCulture)).Distinct().ToArray()
-                        Array.Sort(Times, Function(x, y) Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture)))
+                        Array.Sort(Times, AddressOf CompareClockTimes)
                         sb.AppendLine("<div class='Clear'> </div>")
                         sb.AppendLine("<div id='divMedicine'>")
                         sb.AppendLine("<div id='divScheduleDet' class='MedLeftDiv'>")
@@ -1407,6 +1407,11 @@ Partial Class NS_MedicationSheet
         End Try
     End Function
 
+
+    ''' <summary>Orders two "hh:mm tt" times by the clock, so 08:00 AM comes before 02:00 PM.</summary>
+    Private Shared Function CompareClockTimes(ByVal x As String, ByVal y As String) As Integer
+        Return Date.Parse(x, Globalization.CultureInfo.InvariantCulture).CompareTo(Date.Parse(y, Globalization.CultureInfo.InvariantCulture))
+    End Function
 
     Private Sub RunScript(ByVal Script As String, Optional ByVal addScriptTag As Boolean = False)
         If addScriptTag = True Then
